@@ -296,7 +296,7 @@ Module Module1
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
         nSegs = CInt(Convert.ToInt64(parts(0)))
-        ReDim segBounds(nSegs - 1)
+        ReDim segBounds(2 * nSegs + 1)
         ReDim segDrn(nSegs)
         If nSegs <> 0 Then
             line = reader.ReadLine()
@@ -650,6 +650,7 @@ Module Module1
                     Next
                 Else
                     appendFlag = 1
+                    segOffset = 0
                     For kn As Integer = 0 To nSegs
                         Dim firstLayer As Integer
                         ' The last segment uses drainType; every inner segment is given 2.
@@ -662,8 +663,8 @@ Module Module1
                         Else
                             segDrn(kn) = 2
                         End If
-                        firstLayer = CInt(segBounds(2 * ix))
-                        lastLayer = CInt(segBounds(2 * ix + 1))
+                        firstLayer = CInt(segBounds(2 * kn))
+                        lastLayer = CInt(segBounds(2 * kn + 1))
                         segThk = thkIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         segKv = kvIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         segCh = chIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
@@ -676,7 +677,7 @@ Module Module1
                             End If
                             firstOut = 1
                         Next
-                        If ix <> nSegs Then
+                        If kn <> nSegs Then
                             For lf As Integer = 0 To depthIn.GetLength(0) - 1
                                 If depthIn(lf) >= layerTop(lastLayer) Then
                                     lastOut = If(depthIn(lf) = layerTop(lastLayer), lf, lf - 1)
@@ -687,7 +688,7 @@ Module Module1
                         Else
                             lastOut = depthIn.GetLength(0) - 1
                         End If
-                        If ix = 0 Then
+                        If kn = 0 Then
                             segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).ToArray()
                         ElseIf firstOut = 0 Then
                             ReDim segDepth(lastOut - firstOut)
@@ -696,16 +697,16 @@ Module Module1
                             segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).Select(Function(depth) depth - layerTop(firstLayer)).ToArray()
                         End If
                         segCount = segThk.Length
-                        speccRaw = loadInc(stage) * SPECCON(cvCoef, chScaled, segDrn(ix + 1), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, timeIn, segDepth)
-                        For lk As Integer = 0 To speccOut.GetLength(0) - 1
+                        speccRaw = SPECCON(cvCoef, chScaled, segDrn(kn), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, timeIn, segDepth)
+                        For lk As Integer = 0 To timeIn.GetLength(0) - 1
                             For ln As Integer = firstLayer To lastLayer
-                                speccOut(lk, ln) = speccRaw(lk, ln - firstLayer)
+                                speccOut(lk, ln) = loadInc(stage) * speccRaw(lk + 1, ln - firstLayer + 1)
                             Next
                         Next
                         If appendFlag = 1 Then
-                            For lq As Integer = 0 To speccOut.GetLength(0) - 1
+                            For lq As Integer = 0 To timeIn.GetLength(0) - 1
                                 For ls As Integer = 0 To segDepth.Length - 1
-                                    speccOut(lq, nLayers + segOffset + ls) = speccRaw(lq, segCount + ls)
+                                    speccOut(lq, nLayers + segOffset + ls) = loadInc(stage) * speccRaw(lq + 1, segCount + 2 + ls)
                                 Next
                             Next
                             segOffset = segOffset + segDepth.Length
