@@ -536,6 +536,7 @@ Module Module1
                             Else
                                 creepSa(tIdx, subIdx) = subCreepIdx(subIdx) / subSpecVol(subIdx) * Math.Log10((subRefTime(subIdx) + creepTb(tIdx, subIdx)) / subRefTime(subIdx))
                             End If
+                            If Double.IsNaN(creepSa(tIdx, subIdx)) Then creepSa(tIdx, subIdx) = 0
                             ' This creep counts only on the current load stage's own pass;
                             ' replayed earlier stages get 0.
                             If stage = loadStage Then

@@ -98,6 +98,16 @@ Public Class AnalysisTests
     End Sub
 
     <Fact>
+    Public Sub LayerWithoutCreepSettlesByItsPrimaryStrainAlone()
+        Dim result As ProgramRun = ProgramRunner.Run(OneLayerInput(kv:=3, creepIndex:=0))
+
+        Assert.Equal(39, result.Sett.Length)
+        Assert.DoesNotContain(result.Sett.SelectMany(Function(row) row), Function(value) Double.IsNaN(value))
+        Dim expected As Double = OneLayerPrimarySettlement(50)
+        Assert.InRange(result.Sett(38)(1), expected * 0.999, expected * 1.001)
+    End Sub
+
+    <Fact>
     Public Sub ComplexEigenvaluesAbortTheAnalysisWithAMessage()
         Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(0), pressOkOnMessageBox:=True)
 
