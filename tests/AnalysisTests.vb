@@ -1,18 +1,19 @@
 Public Class AnalysisTests
     Private Const DaysPerYear As Double = 365.24
 
-    ' Two clay layers with drains and creep, two ramped stages: 40 from 0 y for 2 y, then 20
-    ' from 2 y for 3 y, both ramped over 0.5 y; output depths 2 and 5.
-    Private Shared Function TwoLayerInput(drainFlagOfLayer0 As Integer) As String
+    ' Two ramped stages: 40 from 0 y for 2 y, then 20 from 2 y for 3 y, both ramped over 0.5 y.
+    Private Shared ReadOnly TwoRampedStages As String() = {"40 0.5 2 40 0", "60 0.5 3 20 2"}
+
+    ' Two clay layers with drains and creep under the given stage lines; output depths 2 and 5.
+    Private Shared Function TwoLayerInput(drainFlagOfLayer0 As Integer, stages As String()) As String
         Return String.Join(vbLf,
             "2 1 2",
             "4 8 18 0 1.2 2.5 1",
             "3 6 17 0 1.5 2.4 1",
             "0.03 0.3 0.03 0.06 0.01",
             "0.02 0.25 0.02 0.04 0.008",
-            "2",
-            "40 0.5 2 40 0",
-            "60 0.5 3 20 2",
+            stages.Length.ToString(),
+            String.Join(vbLf, stages),
             "20 1 10",
             "1.5 0.05 3 3 " & drainFlagOfLayer0 & " 0 1",
             "1.5 0.05 3 3 1 0 1",
@@ -50,7 +51,7 @@ Public Class AnalysisTests
 
     <Fact>
     Public Sub AnalysisOfOneProfileGivesSettlementAndPorePressureRows()
-        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(1))
+        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(1, TwoRampedStages))
 
         Assert.Equal(0, result.ExitCode)
         Assert.Equal(78, result.Sett.Length)
@@ -75,6 +76,22 @@ Public Class AnalysisTests
         Next
         Assert.InRange(result.Epp(38)(1), 0, 0.01 * 40)
         Assert.InRange(result.Epp(77)(1), 0, 0.01 * 20)
+    End Sub
+
+    <Fact>
+    Public Sub FourStagesRunOnTwoLayers()
+        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(1, {"30 0 1 30 0", "60 0 1 30 1", "90 0 2 30 2", "110 0 3 20 4"}))
+
+        Assert.Equal(156, result.Sett.Length)
+        Assert.Equal(156, result.Epp.Length)
+        Assert.DoesNotContain(result.Sett.Concat(result.Epp).SelectMany(Function(row) row), Function(value) Double.IsNaN(value))
+        Dim increments As Double() = {30, 30, 30, 20}
+        For stage As Integer = 0 To 3
+            Dim firstRow As Integer = 39 * stage, lastRow As Integer = firstRow + 38
+            Assert.True(result.Epp(firstRow)(1) > If(stage = 0, 0, result.Epp(firstRow - 1)(1)), "no rise at the start of stage " & stage)
+            Assert.InRange(result.Epp(lastRow)(1), 0, 0.1 * increments(stage))
+            If stage > 0 Then Assert.True(result.Sett(lastRow)(1) > result.Sett(lastRow - 39)(1), "no more settlement by the end of stage " & stage)
+        Next
     End Sub
 
     <Fact>
@@ -109,7 +126,7 @@ Public Class AnalysisTests
 
     <Fact>
     Public Sub ComplexEigenvaluesAbortTheAnalysisWithAMessage()
-        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(0), pressOkOnMessageBox:=True)
+        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(0, TwoRampedStages), pressOkOnMessageBox:=True)
 
         Assert.Equal(0, result.ExitCode)
         Assert.Empty(result.Sett)
