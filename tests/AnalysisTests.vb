@@ -24,7 +24,7 @@ Public Class AnalysisTests
 
     ' One layer 4 m thick in 8 sublayers under an instant load of 50 for 5 y, drained at the top,
     ' with drains 1000 m apart so that their term vanishes.
-    Friend Shared Function OneLayerInput(kv As Double, creepIndex As Double) As String
+    Private Shared Function OneLayerInput(kv As Double, creepIndex As Double) As String
         Return String.Join(vbLf,
             "1 1 2",
             "4 8 18 0 1 2.5 1",
@@ -40,7 +40,7 @@ Public Class AnalysisTests
 
     ' The primary settlement of that layer from the strain rule, 0.5 λ/v log10((σ0 + q)/σ0) over
     ' its sublayers, with σ0 at mid-sublayer as Main sets it: 2.1, 6.2, ..., 30.8.
-    Friend Shared Function OneLayerPrimarySettlement(load As Double) As Double
+    Private Shared Function OneLayerPrimarySettlement(load As Double) As Double
         Dim settlement As Double = 0
         For sublayer As Integer = 0 To 7
             Dim stress0 As Double = 2.1 + 4.1 * sublayer
