@@ -25,15 +25,18 @@ Public Module ProgramRunner
         info.Environment("MONO_IOMAP") = "all"
         Using program As Process = Process.Start(info)
             Dim errors = program.StandardError.ReadToEndAsync()
-            If pressOkOnMessageBox Then
-                RunTool("xdotool", "search --sync --onlyvisible --name simplifiedB")
-                RunTool("xdotool", "key Return")
-            End If
-            If Not program.WaitForExit(WaitMilliseconds) Then
-                program.Kill(True)
-                Throw New TimeoutException("simplifiedB did not end within " & WaitMilliseconds & " ms")
-            End If
-            program.WaitForExit()
+            Try
+                If pressOkOnMessageBox Then
+                    RunTool("xdotool", "search --sync --onlyvisible --name simplifiedB")
+                    RunTool("xdotool", "key Return")
+                End If
+                If Not program.WaitForExit(WaitMilliseconds) Then
+                    Throw New TimeoutException("simplifiedB did not end within " & WaitMilliseconds & " ms")
+                End If
+                program.WaitForExit()
+            Finally
+                If Not program.HasExited Then program.Kill(True)
+            End Try
             Return New ProgramRun With {
                 .ExitCode = program.ExitCode,
                 .Sett = ReadRows(Path.Combine(folder, "sett.txt"), errors.Result),
