@@ -200,6 +200,7 @@ Module Module1
         ReDim patternFlag(nLayers)
         ReDim smearType(nLayers)
         ReDim layerTop(nLayers)
+        ReDim nRatio(nLayers - 1), khkv(nLayers - 1), muDrain(nLayers - 1), kvRatio(nLayers - 1), mvRatio(nLayers - 1), chRatio(nLayers - 1)
 
         totalSub = 0
         Dim segDrn() As Integer
@@ -317,6 +318,7 @@ Module Module1
         ReDim strainHistEnd(totalSub, nStages)
         ReDim chCoef(nLayers)
         ReDim poreZero(nTimes + 1, nLayers)
+        ReDim consolDegZero(nTimes + 1, nLayers)
         ReDim lastCreep(nStages, nLayers)
         ReDim lastInst(nStages, nLayers)
         ReDim totSum(nTimes * nStages)

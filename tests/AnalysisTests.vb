@@ -22,27 +22,28 @@ Public Class AnalysisTests
             "0") & vbLf
     End Function
 
-    ' One layer 4 m thick in 8 sublayers under an instant load of 50 for 5 y, drained at the top,
-    ' with drains 1000 m apart so that their term vanishes.
-    Private Shared Function OneLayerInput(kv As Double, creepIndex As Double) As String
+    ' Equal layers (one layer 4 m thick in 8 sublayers by default) under an instant load of 50 for
+    ' 5 y, drained at the top, with drains 1000 m apart so that their term vanishes.
+    Private Shared Function OneLayerInput(kv As Double, creepIndex As Double, Optional layerCount As Integer = 1, Optional layerLine As String = "4 8 18 0 1 2.5 1") As String
+        Dim soilLine As String = "0.03 0.3 " & kv.ToString(CultureInfo.InvariantCulture) & " 0.06 " & creepIndex.ToString(CultureInfo.InvariantCulture)
         Return String.Join(vbLf,
-            "1 1 2",
-            "4 8 18 0 1 2.5 1",
-            "0.03 0.3 " & kv.ToString(CultureInfo.InvariantCulture) & " 0.06 " & creepIndex.ToString(CultureInfo.InvariantCulture),
+            layerCount & " 1 2",
+            String.Join(vbLf, Enumerable.Repeat(layerLine, layerCount)),
+            String.Join(vbLf, Enumerable.Repeat(soilLine, layerCount)),
             "1",
             "50 0 5 50 0",
             "20 1 10",
-            "1000 0.05 1 1 1 0 0",
+            String.Join(vbLf, Enumerable.Repeat("1000 0.05 1 1 1 0 0", layerCount)),
             "2", "1 3",
             "3", "0 0 0",
             "0") & vbLf
     End Function
 
-    ' The primary settlement of that layer from the strain rule, 0.5 λ/v log10((σ0 + q)/σ0) over
-    ' its sublayers, with σ0 at mid-sublayer as Main sets it: 2.1, 6.2, ..., 30.8.
-    Private Shared Function OneLayerPrimarySettlement(load As Double) As Double
+    ' The primary settlement of that ground from the strain rule, 0.5 λ/v log10((σ0 + q)/σ0) over
+    ' its 0.5 m sublayers, with σ0 at mid-sublayer as Main sets it: 2.1, 6.2, 10.3, ...
+    Private Shared Function OneLayerPrimarySettlement(load As Double, Optional sublayers As Integer = 8) As Double
         Dim settlement As Double = 0
-        For sublayer As Integer = 0 To 7
+        For sublayer As Integer = 0 To sublayers - 1
             Dim stress0 As Double = 2.1 + 4.1 * sublayer
             settlement += 0.5 * 0.3 / 2.5 * Math.Log10((stress0 + load) / stress0)
         Next
@@ -121,6 +122,15 @@ Public Class AnalysisTests
         Assert.Equal(39, result.Sett.Length)
         Assert.DoesNotContain(result.Sett.SelectMany(Function(row) row), Function(value) Double.IsNaN(value))
         Dim expected As Double = OneLayerPrimarySettlement(50)
+        Assert.InRange(result.Sett(38)(1), expected * 0.999, expected * 1.001)
+    End Sub
+
+    <Fact>
+    Public Sub TwentyLayersSettleByTheirPrimaryStrain()
+        Dim result As ProgramRun = ProgramRunner.Run(OneLayerInput(kv:=3, creepIndex:=0, layerCount:=20, layerLine:="0.5 1 18 0 1 2.5 1"))
+
+        Assert.Equal(39, result.Sett.Length)
+        Dim expected As Double = OneLayerPrimarySettlement(50, sublayers:=20)
         Assert.InRange(result.Sett(38)(1), expected * 0.999, expected * 1.001)
     End Sub
 
