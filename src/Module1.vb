@@ -241,6 +241,7 @@ Module Module1
         ReDim endTime(nStages)
         ReDim loadInc(nStages)
         ReDim startTime(nStages)
+        ReDim mvByStage(nLayers, nStages)
         For ix = 0 To nStages - 1
             line = reader.ReadLine()
             parts = Regex.Split(line.Trim(), "\s+")

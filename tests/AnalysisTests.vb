@@ -80,14 +80,14 @@ Public Class AnalysisTests
     End Sub
 
     <Fact>
-    Public Sub FourStagesRunOnTwoLayers()
-        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(1, {"30 0 1 30 0", "60 0 1 30 1", "90 0 2 30 2", "110 0 3 20 4"}))
+    Public Sub FiveStagesRunOnTwoLayers()
+        Dim result As ProgramRun = ProgramRunner.Run(TwoLayerInput(1, {"30 0 1 30 0", "60 0 1 30 1", "90 0 2 30 2", "110 0 3 20 4", "130 0 2 20 7"}))
 
-        Assert.Equal(156, result.Sett.Length)
-        Assert.Equal(156, result.Epp.Length)
+        Assert.Equal(195, result.Sett.Length)
+        Assert.Equal(195, result.Epp.Length)
         Assert.DoesNotContain(result.Sett.Concat(result.Epp).SelectMany(Function(row) row), Function(value) Double.IsNaN(value))
-        Dim increments As Double() = {30, 30, 30, 20}
-        For stage As Integer = 0 To 3
+        Dim increments As Double() = {30, 30, 30, 20, 20}
+        For stage As Integer = 0 To 4
             Dim firstRow As Integer = 39 * stage, lastRow As Integer = firstRow + 38
             Assert.True(result.Epp(firstRow)(1) > If(stage = 0, 0, result.Epp(firstRow - 1)(1)), "no rise at the start of stage " & stage)
             Assert.InRange(result.Epp(lastRow)(1), 0, 0.1 * increments(stage))
