@@ -1665,7 +1665,7 @@ Module Module1
         ''   Args    :
         ''   Returns : The inverse of a square matrix.
         ''   Pre     : xArray must be a square matrix of the form a(i,j)
-        ''   Post    : Returns the inverse matrix or a "?" message if the inverse does not exist.
+        ''   Post    : Returns the inverse matrix, or "?" or the error text of GJ1 or GJI if the inverse does not exist.
         ''   CTL     : GJ1, GJI
         ''   REF     :
         ''   DATE    : 03-Jan-1994, 11-Nov-2011
@@ -1711,7 +1711,7 @@ Module Module1
 
     End Function
 
-    Sub GJ1(ByRef A(,) As Double, Optional ByVal Det As Object = Nothing, Optional ByVal dTiny As Double = 0.0000000000000002, Optional ByVal RetErr As Object = Nothing)
+    Sub GJ1(ByRef A(,) As Double, Optional ByVal Det As Object = Nothing, Optional ByVal dTiny As Double = 0.0000000000000002, Optional ByRef RetErr As Object = Nothing)
         ''
         ''   Args    : A, Det, dTiny, RetErr
         ''   Returns : Determinant of the matrix A and the reduced form of A.
@@ -2140,7 +2140,7 @@ ERRORS:
     End Function
 
 
-    Public Sub GJI(ByVal A, Optional ByVal b = Nothing, Optional ByVal Det = Nothing, Optional ByVal dTiny = Nothing, Optional ByVal RetErr = Nothing)
+    Public Sub GJI(ByVal A, Optional ByVal b = Nothing, Optional ByVal Det = Nothing, Optional ByVal dTiny = Nothing, Optional ByRef RetErr = Nothing)
         ''
         '' Args    : A, b, Det, dTiny, RetErr
         '' Returns : The identity matrix of A if A is singular
