@@ -24,7 +24,7 @@ Public Class AnalysisTests
 
     ' Equal layers (one layer 4 m thick in 8 sublayers by default) under an instant load of 50 for
     ' 5 y, drained at the top, with drains 1000 m apart so that their term vanishes.
-    Private Shared Function OneLayerInput(kv As Double, creepIndex As Double, Optional layerCount As Integer = 1, Optional layerLine As String = "4 8 18 0 1 2.5 1") As String
+    Private Shared Function EqualLayersInput(kv As Double, creepIndex As Double, Optional layerCount As Integer = 1, Optional layerLine As String = "4 8 18 0 1 2.5 1") As String
         Dim soilLine As String = "0.03 0.3 " & kv.ToString(CultureInfo.InvariantCulture) & " 0.06 " & creepIndex.ToString(CultureInfo.InvariantCulture)
         Return String.Join(vbLf,
             layerCount & " 1 2",
@@ -41,7 +41,7 @@ Public Class AnalysisTests
 
     ' The primary settlement of that ground from the strain rule, 0.5 λ/v log10((σ0 + q)/σ0) over
     ' its 0.5 m sublayers, with σ0 at mid-sublayer as Main sets it: 2.1, 6.2, 10.3, ...
-    Private Shared Function OneLayerPrimarySettlement(load As Double, Optional sublayers As Integer = 8) As Double
+    Private Shared Function EqualLayersPrimarySettlement(load As Double, Optional sublayers As Integer = 8) As Double
         Dim settlement As Double = 0
         For sublayer As Integer = 0 To sublayers - 1
             Dim stress0 As Double = 2.1 + 4.1 * sublayer
@@ -98,9 +98,9 @@ Public Class AnalysisTests
     <Fact>
     Public Sub PorePressureMatchesTerzaghisSeries()
         Dim load As Double = 50, height As Double = 4, kv As Double = 0.03, years As Double = 5
-        Dim result As ProgramRun = ProgramRunner.Run(OneLayerInput(kv, 0.01))
+        Dim result As ProgramRun = ProgramRunner.Run(EqualLayersInput(kv, 0.01))
 
-        Dim mv As Double = OneLayerPrimarySettlement(load) / (load * height)
+        Dim mv As Double = EqualLayersPrimarySettlement(load) / (load * height)
         Dim cv As Double = kv / (mv * 10)
         Dim final As Double() = result.Epp(38)
         Assert.Equal(years * DaysPerYear, final(0), 6)
@@ -117,20 +117,20 @@ Public Class AnalysisTests
 
     <Fact>
     Public Sub LayerWithoutCreepSettlesByItsPrimaryStrainAlone()
-        Dim result As ProgramRun = ProgramRunner.Run(OneLayerInput(kv:=3, creepIndex:=0))
+        Dim result As ProgramRun = ProgramRunner.Run(EqualLayersInput(kv:=3, creepIndex:=0))
 
         Assert.Equal(39, result.Sett.Length)
         Assert.DoesNotContain(result.Sett.SelectMany(Function(row) row), Function(value) Double.IsNaN(value))
-        Dim expected As Double = OneLayerPrimarySettlement(50)
+        Dim expected As Double = EqualLayersPrimarySettlement(50)
         Assert.InRange(result.Sett(38)(1), expected * 0.999, expected * 1.001)
     End Sub
 
     <Fact>
     Public Sub TwentyLayersSettleByTheirPrimaryStrain()
-        Dim result As ProgramRun = ProgramRunner.Run(OneLayerInput(kv:=3, creepIndex:=0, layerCount:=20, layerLine:="0.5 1 18 0 1 2.5 1"))
+        Dim result As ProgramRun = ProgramRunner.Run(EqualLayersInput(kv:=3, creepIndex:=0, layerCount:=20, layerLine:="0.5 1 18 0 1 2.5 1"))
 
         Assert.Equal(39, result.Sett.Length)
-        Dim expected As Double = OneLayerPrimarySettlement(50, sublayers:=20)
+        Dim expected As Double = EqualLayersPrimarySettlement(50, sublayers:=20)
         Assert.InRange(result.Sett(38)(1), expected * 0.999, expected * 1.001)
     End Sub
 
