@@ -634,65 +634,65 @@ Module Module1
                 ' excess pore pressures
                 If nSegs = 0 Then
                     speccRaw = SPECCON(cvCoef, chScaled, drainType, rampTime(stage), numEigs, thkIn, kvIn, chIn, mvIn, timeIn, depthIn)
-                    For ka As Integer = 0 To speccRaw.GetLength(0) - 1
-                        For kc As Integer = 0 To speccRaw.GetLength(1) - 1
+                    For row As Integer = 0 To speccRaw.GetLength(0) - 1
+                        For col As Integer = 0 To speccRaw.GetLength(1) - 1
                             ' SPECCON takes no load value, so its output is scaled here by the
                             ' stage increment.
-                            speccRaw(ka, kc) *= loadInc(stage)
+                            speccRaw(row, col) *= loadInc(stage)
                         Next
                     Next
-                    For kf As Integer = 0 To timeIn.GetLength(0) - 1
-                        For kh As Integer = 0 To nLayers - 1
+                    For row As Integer = 0 To timeIn.GetLength(0) - 1
+                        For layer As Integer = 0 To nLayers - 1
                             ' SPECCON's arrays start at 1, hence the +1. Column nLayers + 1 of
                             ' speccRaw is its whole-depth average, which the +2 below skips. At
                             ' most 40 output depths fit.
-                            speccOut(kf, kh) = speccRaw(kf + 1, kh + 1)
+                            speccOut(row, layer) = speccRaw(row + 1, layer + 1)
                         Next
-                        For kk As Integer = nLayers To speccOut.GetLength(1) - 1
-                            speccOut(kf, kk) = speccRaw(kf + 1, kk + 2)
+                        For col As Integer = nLayers To speccOut.GetLength(1) - 1
+                            speccOut(row, col) = speccRaw(row + 1, col + 2)
                         Next
                     Next
                 Else
                     appendFlag = 1
                     segOffset = 0
-                    For kn As Integer = 0 To nSegs
+                    For seg As Integer = 0 To nSegs
                         Dim firstLayer As Integer
                         ' The last segment uses drainType; every inner segment is given 2.
-                        If kn = nSegs Then
+                        If seg = nSegs Then
                             If drainType = 2 Then
-                                segDrn(kn) = 2
+                                segDrn(seg) = 2
                             Else
-                                segDrn(kn) = 1
+                                segDrn(seg) = 1
                             End If
                         Else
-                            segDrn(kn) = 2
+                            segDrn(seg) = 2
                         End If
-                        firstLayer = CInt(segBounds(2 * kn))
-                        lastLayer = CInt(segBounds(2 * kn + 1))
+                        firstLayer = CInt(segBounds(2 * seg))
+                        lastLayer = CInt(segBounds(2 * seg + 1))
                         segThk = thkIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         segKv = kvIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         segCh = chIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         segMv = mvIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         firstOut = 0
-                        For lb As Integer = 0 To depthIn.GetLength(0) - 1
-                            If depthIn(lb) >= layerTop(firstLayer) Then
-                                firstOut = lb
+                        For outIdx As Integer = 0 To depthIn.GetLength(0) - 1
+                            If depthIn(outIdx) >= layerTop(firstLayer) Then
+                                firstOut = outIdx
                                 Exit For
                             End If
                             firstOut = 1
                         Next
-                        If kn <> nSegs Then
-                            For lf As Integer = 0 To depthIn.GetLength(0) - 1
-                                If depthIn(lf) >= layerTop(lastLayer) Then
-                                    lastOut = If(depthIn(lf) = layerTop(lastLayer), lf, lf - 1)
+                        If seg <> nSegs Then
+                            For outIdx As Integer = 0 To depthIn.GetLength(0) - 1
+                                If depthIn(outIdx) >= layerTop(lastLayer) Then
+                                    lastOut = If(depthIn(outIdx) = layerTop(lastLayer), outIdx, outIdx - 1)
                                     Exit For
                                 End If
-                                lastOut = lf
+                                lastOut = outIdx
                             Next
                         Else
                             lastOut = depthIn.GetLength(0) - 1
                         End If
-                        If kn = 0 Then
+                        If seg = 0 Then
                             segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).ToArray()
                         ElseIf firstOut = 0 Then
                             ReDim segDepth(lastOut - firstOut)
@@ -701,16 +701,16 @@ Module Module1
                             segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).Select(Function(depth) depth - layerTop(firstLayer)).ToArray()
                         End If
                         segCount = segThk.Length
-                        speccRaw = SPECCON(cvCoef, chScaled, segDrn(kn), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, timeIn, segDepth)
-                        For lk As Integer = 0 To timeIn.GetLength(0) - 1
-                            For ln As Integer = firstLayer To lastLayer
-                                speccOut(lk, ln) = loadInc(stage) * speccRaw(lk + 1, ln - firstLayer + 1)
+                        speccRaw = SPECCON(cvCoef, chScaled, segDrn(seg), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, timeIn, segDepth)
+                        For row As Integer = 0 To timeIn.GetLength(0) - 1
+                            For layer As Integer = firstLayer To lastLayer
+                                speccOut(row, layer) = loadInc(stage) * speccRaw(row + 1, layer - firstLayer + 1)
                             Next
                         Next
                         If appendFlag = 1 Then
-                            For lq As Integer = 0 To timeIn.GetLength(0) - 1
-                                For ls As Integer = 0 To segDepth.Length - 1
-                                    speccOut(lq, nLayers + segOffset + ls) = loadInc(stage) * speccRaw(lq + 1, segCount + 2 + ls)
+                            For row As Integer = 0 To timeIn.GetLength(0) - 1
+                                For depthIdx As Integer = 0 To segDepth.Length - 1
+                                    speccOut(row, nLayers + segOffset + depthIdx) = loadInc(stage) * speccRaw(row + 1, segCount + 2 + depthIdx)
                                 Next
                             Next
                             segOffset = segOffset + segDepth.Length
