@@ -123,7 +123,6 @@ Module Module1
         Dim partSettle3(116, 3) As Double
         Dim lyr As Double
         Dim speccOut(,), speccRaw(,) As Double
-        Dim thkIn(), kvIn(), mvIn(), timeIn(), depthIn() As Double
         Dim cvCoef, chScaled As Double
         Dim drainSpacing(9) As Double
         Dim drainRadius(9) As Double
@@ -142,7 +141,6 @@ Module Module1
         Dim patternFlag(9) As Integer
         Dim smearType(9) As Integer
         Dim drainType As Integer
-        Dim chIn() As Double
         Dim poreZero(40, 10) As Double
         Dim consolDegZero(40, 10) As Double
 
@@ -612,28 +610,22 @@ Module Module1
                 Else
                     chScaled = 0
                 End If
-                thkIn = thick
-                kvIn = kvRatio
-                chIn = chRatio
-                mvIn = mvRatio
-                timeIn = times
-                depthIn = outDepth
 
                 ' depth of each layer top
                 For ix = 0 To nLayers - 1
                     If ix = 0 Then
                         layerTop(ix) = 0
                     Else
-                        layerTop(ix) = layerTop(ix - 1) + thkIn(ix - 1)
+                        layerTop(ix) = layerTop(ix - 1) + thick(ix - 1)
                     End If
                 Next
                 ' Rows follow the 39 times. Columns hold the nLayers layer averages, then the nOut
                 ' depths.
-                ReDim speccOut(timeIn.GetLength(0), nLayers + depthIn.GetLength(0))
+                ReDim speccOut(times.GetLength(0), nLayers + outDepth.GetLength(0))
 
                 ' excess pore pressures
                 If nSegs = 0 Then
-                    speccRaw = SPECCON(cvCoef, chScaled, drainType, rampTime(stage), numEigs, thkIn, kvIn, chIn, mvIn, timeIn, depthIn)
+                    speccRaw = SPECCON(cvCoef, chScaled, drainType, rampTime(stage), numEigs, thick, kvRatio, chRatio, mvRatio, times, outDepth)
                     For row As Integer = 0 To speccRaw.GetLength(0) - 1
                         For col As Integer = 0 To speccRaw.GetLength(1) - 1
                             ' SPECCON takes no load value, so its output is scaled here by the
@@ -641,7 +633,7 @@ Module Module1
                             speccRaw(row, col) *= loadInc(stage)
                         Next
                     Next
-                    For row As Integer = 0 To timeIn.GetLength(0) - 1
+                    For row As Integer = 0 To times.GetLength(0) - 1
                         For layer As Integer = 0 To nLayers - 1
                             ' SPECCON's arrays start at 1, hence the +1. Column nLayers + 1 of
                             ' speccRaw is its whole-depth average, which the +2 below skips. At
@@ -669,46 +661,46 @@ Module Module1
                         End If
                         firstLayer = CInt(segBounds(2 * seg))
                         lastLayer = CInt(segBounds(2 * seg + 1))
-                        segThk = thkIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
-                        segKv = kvIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
-                        segCh = chIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
-                        segMv = mvIn.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
+                        segThk = thick.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
+                        segKv = kvRatio.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
+                        segCh = chRatio.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
+                        segMv = mvRatio.Skip(firstLayer).Take(lastLayer - firstLayer + 1).ToArray()
                         firstOut = 0
-                        For outIdx As Integer = 0 To depthIn.GetLength(0) - 1
-                            If depthIn(outIdx) >= layerTop(firstLayer) Then
+                        For outIdx As Integer = 0 To outDepth.GetLength(0) - 1
+                            If outDepth(outIdx) >= layerTop(firstLayer) Then
                                 firstOut = outIdx
                                 Exit For
                             End If
                             firstOut = 1
                         Next
                         If seg <> nSegs Then
-                            For outIdx As Integer = 0 To depthIn.GetLength(0) - 1
-                                If depthIn(outIdx) >= layerTop(lastLayer) Then
-                                    lastOut = If(depthIn(outIdx) = layerTop(lastLayer), outIdx, outIdx - 1)
+                            For outIdx As Integer = 0 To outDepth.GetLength(0) - 1
+                                If outDepth(outIdx) >= layerTop(lastLayer) Then
+                                    lastOut = If(outDepth(outIdx) = layerTop(lastLayer), outIdx, outIdx - 1)
                                     Exit For
                                 End If
                                 lastOut = outIdx
                             Next
                         Else
-                            lastOut = depthIn.GetLength(0) - 1
+                            lastOut = outDepth.GetLength(0) - 1
                         End If
                         If seg = 0 Then
-                            segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).ToArray()
+                            segDepth = outDepth.Skip(firstOut).Take(lastOut - firstOut + 1).ToArray()
                         ElseIf firstOut = 0 Then
                             ReDim segDepth(lastOut - firstOut)
                             appendFlag = 0
                         Else
-                            segDepth = depthIn.Skip(firstOut).Take(lastOut - firstOut + 1).Select(Function(depth) depth - layerTop(firstLayer)).ToArray()
+                            segDepth = outDepth.Skip(firstOut).Take(lastOut - firstOut + 1).Select(Function(depth) depth - layerTop(firstLayer)).ToArray()
                         End If
                         segCount = segThk.Length
-                        speccRaw = SPECCON(cvCoef, chScaled, segDrn(seg), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, timeIn, segDepth)
-                        For row As Integer = 0 To timeIn.GetLength(0) - 1
+                        speccRaw = SPECCON(cvCoef, chScaled, segDrn(seg), rampTime(stage), numEigs, segThk, segKv, segCh, segMv, times, segDepth)
+                        For row As Integer = 0 To times.GetLength(0) - 1
                             For layer As Integer = firstLayer To lastLayer
                                 speccOut(row, layer) = loadInc(stage) * speccRaw(row + 1, layer - firstLayer + 1)
                             Next
                         Next
                         If appendFlag = 1 Then
-                            For row As Integer = 0 To timeIn.GetLength(0) - 1
+                            For row As Integer = 0 To times.GetLength(0) - 1
                                 For depthIdx As Integer = 0 To segDepth.Length - 1
                                     speccOut(row, nLayers + segOffset + depthIdx) = loadInc(stage) * speccRaw(row + 1, segCount + 2 + depthIdx)
                                 Next
