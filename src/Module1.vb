@@ -307,7 +307,7 @@ Module Module1
         End If
 
         ' 39 must stay in step with the literal indices 7 and 38, the row stride 39 below, and
-        ' old_Ts(39) in SPECCON.
+        ' out_Ts(39) in SPECCON.
         nTimes = 39
         ReDim loadAt(nTimes + 1)
         ReDim prevStrain(totalSub)
@@ -1169,8 +1169,8 @@ Module Module1
         Dim temp As Object
         Dim total_thick As Double
         Dim expMat(,) As Double
-        Dim old_Ts(39) As Double
-        Dim n_locs_sec_12(41) As Double
+        Dim out_Ts(39) As Double
+        Dim norm_depths(41) As Double
 
         eigs = eigs_
         ' dT takes the larger of the two rates, and dTv and dTh become ratios to it with the
@@ -1190,32 +1190,24 @@ Module Module1
         Dim eigvecs(,) As Double
         Dim rowVec(,) As Double
         Dim out_mat(,) As Double
-        Dim thks As Double()
-        Dim old_time As Double() = tout_
-        Dim n_locations As Double() = zout_
-        Dim ks As Double() = kvs_
-        Dim mvsIn As Double()
-        Dim keis As Double() = ets_
-        mvsIn = mvs_
-        thks = thks_
         Dim alreadydone As Boolean
 
         ' The 0-based inputs are shifted to start at index 1. The fixed sizes cap one call at 39
         ' times, 20 layers and 41 depths.
-        For ii = 1 To UBound(old_time) + 1
-            old_Ts(ii) = old_time(ii - 1)
+        For ii = 1 To UBound(tout_) + 1
+            out_Ts(ii) = tout_(ii - 1)
         Next
 
-        For ii = 1 To UBound(ks) + 1
-            kvs(ii) = ks(ii - 1)
+        For ii = 1 To UBound(kvs_) + 1
+            kvs(ii) = kvs_(ii - 1)
         Next
 
-        For ii = 1 To UBound(keis) + 1
-            ets(ii) = keis(ii - 1)
+        For ii = 1 To UBound(ets_) + 1
+            ets(ii) = ets_(ii - 1)
         Next
 
-        For ii = 1 To UBound(mvsIn) + 1
-            mvs(ii) = mvsIn(ii - 1)
+        For ii = 1 To UBound(mvs_) + 1
+            mvs(ii) = mvs_(ii - 1)
         Next
 
         ' makeM reads eigs and drn, so it must follow their assignment above.
@@ -1231,12 +1223,12 @@ Module Module1
         For ii = 1 To nlay
             ' Zs holds the layer boundaries scaled to 0..1. Zs(0) is never written and stays 0.
             ' Entries above nlay may be left from an earlier call but are not read.
-            Zs(ii) = Zs(ii - 1) + thks(ii - 1) / total_thick
+            Zs(ii) = Zs(ii - 1) + thks_(ii - 1) / total_thick
         Next
 
         'normalised output depths
-        For ii = 1 To UBound(n_locations) + 1
-            n_locs_sec_12(ii) = n_locations(ii - 1) / total_thick
+        For ii = 1 To UBound(zout_) + 1
+            norm_depths(ii) = zout_(ii - 1) / total_thick
         Next
 
 
@@ -1260,7 +1252,7 @@ Module Module1
         ' The shape does not follow the input. There are always 39 time rows and 41 depth columns,
         ' after the nlay layer columns and the whole-depth column nlay + 1. Row 0 stays zero, and
         ' unused depth slots hold depth 0, so they give 0.
-        ReDim out_mat(UBound(old_Ts), nlay + 1 + UBound(n_locs_sec_12))
+        ReDim out_mat(UBound(out_Ts), nlay + 1 + UBound(norm_depths))
 
         For ii = 1 To eigs
             theVec(ii, 1) = the(ii) 'solution in terms of beta_n in orig. eq. 12'
@@ -1320,12 +1312,12 @@ Module Module1
         ' the eigenvectors column-wise in sorted order.
         eigvecs = MMult(eigvecs, theVec)
 
-        For ii = 1 To UBound(old_Ts)
+        For ii = 1 To UBound(out_Ts)
             alreadydone = False
             If ii > 1 Then
                 ' A repeated output time copies the previous row instead of being recomputed. Row
                 ' 1 is never a copy.
-                If old_Ts(ii) = old_Ts(ii - 1) Then
+                If out_Ts(ii) = out_Ts(ii - 1) Then
                     alreadydone = True
                 Else
                     alreadydone = False
@@ -1338,7 +1330,7 @@ Module Module1
                     out_mat(ii, nlay + 1) = out_mat(ii - 1, nlay + 1)
                 Next
 
-                For jj = 1 To UBound(n_locs_sec_12)
+                For jj = 1 To UBound(norm_depths)
                     out_mat(ii, nlay + 1 + jj) = out_mat(ii - 1, nlay + 1 + jj)
                 Next
 
@@ -1346,7 +1338,7 @@ Module Module1
                 For kkk = 1 To eigs
                     ' Only the diagonal is written; the off-diagonal entries of expMat stay zero
                     ' from the ReDim.
-                    expMat(kkk, kkk) = e(old_Ts(ii), kkk)
+                    expMat(kkk, kkk) = e(out_Ts(ii), kkk)
                 Next kkk
 
                 'Output in Z
@@ -1388,11 +1380,11 @@ Module Module1
 
                 'output at the requested depths
                 alreadydone = False
-                For jj = 1 To UBound(n_locs_sec_12)
+                For jj = 1 To UBound(norm_depths)
 
                     ' Equal requested depths copy the previous depth column.
                     If jj > 1 Then
-                        If n_locs_sec_12(jj) = n_locs_sec_12(jj - 1) Then
+                        If norm_depths(jj) = norm_depths(jj - 1) Then
                             alreadydone = True
                         Else
                             alreadydone = False
@@ -1405,7 +1397,7 @@ Module Module1
                     Else
 
                         For kkk = 1 To eigs
-                            rowVec(1, kkk) = -Math.Sin(m(kkk) * n_locs_sec_12(jj))
+                            rowVec(1, kkk) = -Math.Sin(m(kkk) * norm_depths(jj))
                         Next kkk
 
                         out_mat(ii, nlay + 1 + jj) = MMult(rowVec, temp)(1, 1)
