@@ -306,8 +306,8 @@ Module Module1
             Next
         End If
 
-        ' 39 must stay in step with the literal indices 7 and 38, the row stride 39 below, and
-        ' out_Ts(39) in SPECCON.
+        ' 39 must stay in step with the literal index 7 and the 31 steps after it below, the array
+        ' sizes declared above, and out_Ts(39) in SPECCON.
         nTimes = 39
         ReDim loadAt(nTimes + 1)
         ReDim prevStrain(totalSub)
@@ -360,20 +360,20 @@ Module Module1
                     If loadStage = stage Then
                         times(0) = 0.001
                         times(7) = Max(rampTime(loadStage), times(0))
-                        times(38) = endTime(loadStage)
+                        times(nTimes - 1) = endTime(loadStage)
                     Else
                         times(0) = 0.001 + startTime(loadStage) - startTime(stage)
                         times(7) = Max(rampTime(loadStage) + startTime(loadStage) - startTime(stage), times(0))
-                        times(38) = endTime(loadStage) + startTime(loadStage) - startTime(stage)
+                        times(nTimes - 1) = endTime(loadStage) + startTime(loadStage) - startTime(stage)
                     End If
-                    ' times(0), times(7) and times(38) are reset on every pass. The others are
-                    ' filled in index order, so times(tIdx − 1) is already set. With ramp 0.5 and
-                    ' end 10 there are 7 steps of about 0.0713 up to 0.5, then 31 steps of 9.5/31
-                    ' ≈ 0.306.
+                    ' times(0), times(7) and times(nTimes − 1) are reset on every pass. The others
+                    ' are filled in index order, so times(tIdx − 1) is already set. With ramp 0.5
+                    ' and end 10 there are 7 steps of about 0.0713 up to 0.5, then 31 steps of
+                    ' 9.5/31 ≈ 0.306.
                     If tIdx < 7 And tIdx > 0 Then
                         times(tIdx) = times(tIdx - 1) + (times(7) - times(0)) / 7 * 1
-                    ElseIf tIdx > 7 And tIdx < 38 Then
-                        times(tIdx) = times(tIdx - 1) + (times(38) - times(7)) / 31 * 1
+                    ElseIf tIdx > 7 And tIdx < nTimes - 1 Then
+                        times(tIdx) = times(tIdx - 1) + (times(nTimes - 1) - times(7)) / 31 * 1
                     End If
                     ' The load ramps linearly to loadInc(stage) at rampTime(stage) and stays
                     ' constant after. With rampTime 0 the test is false at every positive time, so
@@ -484,7 +484,7 @@ Module Module1
                             mvT(tIdx, ix) = instSettle(tIdx, ix) / loadAt(tIdx) / thick(ix)
                             ' Only the last output time sets the mv, kv and kh used for the
                             ' consolidation coefficients below.
-                            If tIdx = 38 Then
+                            If tIdx = nTimes - 1 Then
                                 mvByStage(ix, stage) = mvT(nTimes - 1, ix)
                                 kvLayer(ix) = kVert(ix)
                                 khLayer(ix) = kHoriz(ix)
@@ -714,10 +714,10 @@ Module Module1
                     For ix = 0 To nLayers - 1
                         porePress(tIdx, ix) = speccOut(tIdx, ix)
                     Next
-                    ' Row loadStage·39 + tIdx places this stage's window, and the column is the
+                    ' Row loadStage·nTimes + tIdx places this stage's window, and the column is the
                     ' contributing stage. At least two output depths are needed.
-                    poreD1(loadStage * 39 + tIdx, stage) = speccOut(tIdx, nLayers)
-                    poreD2(loadStage * 39 + tIdx, stage) = speccOut(tIdx, nLayers + 1)
+                    poreD1(loadStage * nTimes + tIdx, stage) = speccOut(tIdx, nLayers)
+                    poreD2(loadStage * nTimes + tIdx, stage) = speccOut(tIdx, nLayers + 1)
                 Next
 
                 ' pore pressures left by earlier stages
@@ -889,10 +889,10 @@ Module Module1
                         If jx >= depthLimit(1) Then sum2 += layerSettle(tIdx, jx)
                         If jx >= depthLimit(2) Then sum3 += layerSettle(tIdx, jx)
                     Next
-                    totSettle(loadStage * 39 + tIdx, stage) = sumSettle
-                    partSettle1(loadStage * 39 + tIdx, stage) = sum1
-                    partSettle2(loadStage * 39 + tIdx, stage) = sum2
-                    partSettle3(loadStage * 39 + tIdx, stage) = sum3
+                    totSettle(loadStage * nTimes + tIdx, stage) = sumSettle
+                    partSettle1(loadStage * nTimes + tIdx, stage) = sum1
+                    partSettle2(loadStage * nTimes + tIdx, stage) = sum2
+                    partSettle3(loadStage * nTimes + tIdx, stage) = sum3
                 Next
                 ' Stored only on a stage's own pass, which is the last of its inner loop. It is
                 ' read when later load stages replay that stage.
