@@ -121,7 +121,7 @@ Module Module1
         Dim partSettle1(,) As Double
         Dim partSettle2(116, 3) As Double
         Dim partSettle3(116, 3) As Double
-        Dim lyr As Double
+        Dim lyr As Integer
         Dim speccOut(,), speccRaw(,) As Double
         Dim cvCoef, chScaled As Double
         Dim drainSpacing(9) As Double
@@ -174,7 +174,7 @@ Module Module1
         ' number of layers and creep weighting
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
-        nLayers = CInt(Convert.ToInt64(parts(0)))
+        nLayers = Convert.ToInt32(parts(0))
         creepWeight = Convert.ToDouble(parts(1))
         creepExp = Convert.ToDouble(parts(2))
 
@@ -209,7 +209,7 @@ Module Module1
             line = reader.ReadLine()
             parts = Regex.Split(line.Trim(), "\s+")
             thick(ix) = Convert.ToDouble(parts(0))
-            nSub(ix) = CInt(Convert.ToInt64(parts(1)))
+            nSub(ix) = Convert.ToInt32(parts(1))
             unitWt(ix) = Convert.ToDouble(parts(2))
             ocrType(ix) = CInt(Convert.ToDouble(parts(3)))
             ocr(ix) = Convert.ToDouble(parts(4))
@@ -233,7 +233,7 @@ Module Module1
         ' load stages
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
-        nStages = CInt(Convert.ToInt64(parts(0)))
+        nStages = Convert.ToInt32(parts(0))
         ReDim priorLoad(nStages)
         ReDim rampTime(nStages)
         ReDim endTime(nStages)
@@ -254,7 +254,7 @@ Module Module1
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
         numEigs = CInt(Convert.ToDouble(parts(0)))
-        drainType = CInt(Convert.ToInt64(parts(1)))
+        drainType = Convert.ToInt32(parts(1))
         unitWtWater = Convert.ToDouble(parts(2))
 
         ' vertical drains
@@ -273,7 +273,7 @@ Module Module1
         ' output depths
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
-        nOut = CInt(Convert.ToInt64(parts(0)))
+        nOut = Convert.ToInt32(parts(0))
         ReDim outDepth(nOut - 1)
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
@@ -284,7 +284,7 @@ Module Module1
         ' layer limits of the partial settlements
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
-        nLimits = CInt(Convert.ToInt64(parts(0)))
+        nLimits = Convert.ToInt32(parts(0))
         ReDim depthLimit(nLimits - 1)
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
@@ -295,13 +295,13 @@ Module Module1
         ' drainage segments
         line = reader.ReadLine()
         parts = Regex.Split(line.Trim(), "\s+")
-        nSegs = CInt(Convert.ToInt64(parts(0)))
+        nSegs = Convert.ToInt32(parts(0))
         ReDim segBounds(2 * nSegs + 1)
         ReDim segDrn(nSegs)
         If nSegs <> 0 Then
             line = reader.ReadLine()
             parts = Regex.Split(line.Trim(), "\s+")
-            For ix = 0 To Int(2 * (nSegs + 1) - 1)
+            For ix = 0 To 2 * (nSegs + 1) - 1
                 segBounds(ix) = Convert.ToDouble(parts(ix))
             Next
         End If
@@ -371,9 +371,9 @@ Module Module1
                     ' and end 10 there are 7 steps of about 0.0713 up to 0.5, then 31 steps of
                     ' 9.5/31 ≈ 0.306.
                     If tIdx < 7 And tIdx > 0 Then
-                        times(tIdx) = times(tIdx - 1) + (times(7) - times(0)) / 7 * 1
+                        times(tIdx) = times(tIdx - 1) + (times(7) - times(0)) / 7
                     ElseIf tIdx > 7 And tIdx < nTimes - 1 Then
-                        times(tIdx) = times(tIdx - 1) + (times(nTimes - 1) - times(7)) / 31 * 1
+                        times(tIdx) = times(tIdx - 1) + (times(nTimes - 1) - times(7)) / 31
                     End If
                     ' The load ramps linearly to loadInc(stage) at rampTime(stage) and stays
                     ' constant after. With rampTime 0 the test is false at every positive time, so
