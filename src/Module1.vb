@@ -312,7 +312,6 @@ Module Module1
         ReDim loadAt(nTimes + 1)
         ReDim prevStrain(totalSub)
         ReDim prevStrainEnd(totalSub)
-        ReDim prevStrainEnd(totalSub)
         ReDim strainHist(totalSub, nStages)
         ReDim strainHistEnd(totalSub, nStages)
         ReDim chCoef(nLayers)
@@ -324,8 +323,6 @@ Module Module1
         ReDim partSum1(nTimes * nStages)
         ReDim partSum2(nTimes * nStages)
         ReDim partSum3(nTimes * nStages)
-        ReDim poreD1Sum(nTimes * nStages)
-        ReDim poreD2Sum(nTimes * nStages)
         ReDim poreD1((nTimes + 1) * nStages + 1, nStages)
         ReDim poreD2((nTimes + 1) * nStages + 1, nStages)
         ReDim totSettle((nTimes + 1) * nStages + 1, nStages)
@@ -1005,9 +1002,7 @@ Module Module1
     ''' </summary>
     Function MuI(ByVal N As Double, Optional ByVal s As Double = 5, Optional ByVal kap As Double = 5) As Double
 
-        Dim s1 As Double
-        s1 = (Math.Pow(N, 2) / (Math.Pow(N, 2) - 1)) * (Math.Log(N) + (-0.75)) + (1 / (Math.Pow(N, 2) - 1)) * (1 - (1 / (4 * Math.Pow(N, 2))))
-        MuI = s1
+        MuI = (Math.Pow(N, 2) / (Math.Pow(N, 2) - 1)) * (Math.Log(N) + (-0.75)) + (1 / (Math.Pow(N, 2) - 1)) * (1 - (1 / (4 * Math.Pow(N, 2))))
 
     End Function
 
@@ -1497,11 +1492,7 @@ Module Module1
     ''' bet must be non-zero. m is never zero for drn 1 or 2.
     ''' </summary>
     Function CS(ByVal bet As Double, ByVal Z1 As Double, ByVal Z2 As Double) As Double
-        Dim A, b, y As Double
-        A = Math.Cos(bet * Z2) - Math.Cos(bet * Z1)
-        b = bet
-        y = A / b
-        CS = y
+        CS = (Math.Cos(bet * Z2) - Math.Cos(bet * Z1)) / bet
     End Function
 
     Function psi(ByVal ii As Integer, ByVal jj As Integer)
@@ -1543,10 +1534,7 @@ Module Module1
     ''' The integral of cos(bet·z) from Z1 to Z2. bet = 0 gives 0/0, which lam avoids.
     ''' </summary>
     Function SN(ByVal bet As Double, ByVal Z1 As Double, ByVal Z2 As Double) As Double
-        Dim A, y As Double
-        A = Math.Sin(bet * Z2) - Math.Sin(bet * Z1)
-        y = A / bet
-        SN = y
+        SN = (Math.Sin(bet * Z2) - Math.Sin(bet * Z1)) / bet
     End Function
 
     Function gam(ByVal ii As Integer, ByVal jj As Integer)
@@ -1568,22 +1556,21 @@ Module Module1
         'inaccuracy of numeric methods.
 
         Dim Mn1, Mn2 As Integer
-        ' Mnew refers to the same array as Mat, so the caller's matrix is zeroed in place too. Row
-        ' and column 0 are not checked.
-        Dim Mnew(,) As Double = Mat
+        ' Mat refers to the caller's array, so the caller's matrix is zeroed in place too. Row and
+        ' column 0 are not checked.
 
-        For Mn1 = 1 To UBound(Mnew, 1)
-            For Mn2 = 1 To UBound(Mnew, 2)
-                If IsNumeric(Mnew(Mn1, Mn2)) Then
+        For Mn1 = 1 To UBound(Mat, 1)
+            For Mn2 = 1 To UBound(Mat, 2)
+                If IsNumeric(Mat(Mn1, Mn2)) Then
 
-                    If Math.Abs(Mnew(Mn1, Mn2)) < ErrMin Then
-                        Mnew(Mn1, Mn2) = 0
+                    If Math.Abs(Mat(Mn1, Mn2)) < ErrMin Then
+                        Mat(Mn1, Mn2) = 0
                     End If
                 End If
             Next
         Next
 
-        MatMopUp = Mnew
+        MatMopUp = Mat
 
     End Function
 
@@ -2072,7 +2059,6 @@ ERRORS:
         ''   Comment : This routine is attributed (NR, page 371) to J. H. Wilkinson
         ''             "The Algebraic Eigenvalue Problem", Clarendon Press, Oxford 1965
         ''
-        Dim EVa() As Double
         Dim EVectInv(,) As Double
         Dim Tolin As Double
         Dim i, j As Integer
@@ -2081,8 +2067,6 @@ ERRORS:
         Dim nSize As Integer = UBound(Mat, 1)
         ReDim MNEW(nSize, nSize)
         Tolin = 0.0000000001                       '  Choice of small number that is to be zero.
-
-        EVa = Eigenvalue
 
         For i = 1 To nSize
             For j = 1 To nSize
@@ -2094,7 +2078,7 @@ ERRORS:
             MatEigenvectorInv = "?"
             Exit Function
         End If
-        Eigen_Inverse_Iteration(MNEW, EVa, EVectInv, Tolin)
+        Eigen_Inverse_Iteration(MNEW, Eigenvalue, EVectInv, Tolin)
         MatEigenvectorInv = EVectInv
 
     End Function
@@ -2696,11 +2680,7 @@ ERR1:
         ''
         ''   Least common multiple of A and B
 
-        Dim A1
-
-        A1 = MCD_2(A, b)
-
-        MCM_2 = A * b / A1
+        MCM_2 = A * b / MCD_2(A, b)
 
     End Function
 
