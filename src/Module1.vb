@@ -1032,7 +1032,7 @@ Module Module1
             Dim c, h, v00, v01, v0 As Double
             c = (kap - 1) / (s - 1)
             h = (s - kap) / (s - 1)
-            Dim mu01, mu00, v1, v2, w0, v1x As Double
+            Dim mu00, v1, v2, w0, v1x As Double
             Dim w1, w2, w3, w4, w5 As Double
 
             ' s = kap makes h = 0, which the general branch divides by, so a separate closed form
@@ -1055,9 +1055,7 @@ Module Module1
 
                 v0 = kap * (w1 * (w2 + w3) + w4 * w5)
 
-                mu01 = v00 * (mu00 + v0)
-
-                MuL = mu01
+                MuL = v00 * (mu00 + v0)
 
             Else
 
@@ -1078,7 +1076,7 @@ Module Module1
     Function muP(ByVal N As Double, ByVal s As Double, ByVal kap As Double) As Double
 
         Dim om, mu01, mu00, r1, r2, r3, r4, R5, R6 As Double
-        Dim sec2, sec3, sec4, sec5, sec6, sec4_1, sec4_2, sec4_3, sec4_4 As Double
+        Dim sec2, sec3, sec4, sec5, sec6 As Double
 
         ' s = 1 or kap = 1 would divide by zero below, so the ideal value is returned.
         If s = 1 Or kap = 1 Then
@@ -1105,11 +1103,6 @@ Module Module1
 
         sec3 = -1 / (Math.Pow(N, 2) * Math.Pow((1 / (s - 1)), 2)) * Math.Pow(om, 2) * (1 / (Math.Pow(om, 2) - Math.Pow((s / (s - 1)), 2)))
         sec4 = (Math.Pow(om, 2) / 2) * Math.Log(kap) + ((s / (s - 1)) * om / 2) * Math.Log((om + 1) / (om - 1)) + 0.5 - (s / (s - 1)) - ((Math.Pow(om, 2) - Math.Pow((s / (s - 1)), 2)) * Math.Log(kap))
-
-        sec4_1 = Math.Pow(om, 2) / 2 * (Math.Log(kap))
-        sec4_2 = (s / (s - 1)) * om / 2 * (Math.Log((om + 1) / (om - 1)))
-        sec4_3 = (0.5 - (s / (s - 1)))
-        sec4_4 = -(Math.Pow(om, 2) - (s / (s - 1)) ^ 2) * Math.Log(kap)
 
         sec5 = (Math.Pow(om, 2)) / (Math.Pow(N, 4) * (Math.Pow(1 / (s - 1), 4)))
         sec6 = -(((Math.Pow(om, 2)) / 2) + (Math.Pow(s / (s - 1), 2))) * Math.Log(kap) + ((3 / 2) * om * (s / (s - 1)) * Math.Log((om + 1) / (om - 1))) + 0.5 - (3 * (s / (s - 1)))
@@ -2596,7 +2589,6 @@ ERR1:
         ReDim Temp_L(nRows)
         ReDim Z(nRows, 1)
         Dim ZMult(nRows, nRows) As Double
-        ReDim u(nRows, Np)
         ' ETA is the square root of tol, e.g. 1e-5 for tol = 1e-10.
         ETA = Math.Exp(0.5 * Math.Log(tol))
 
